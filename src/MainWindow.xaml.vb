@@ -114,22 +114,18 @@ Public Class MainWindow
             skelFrame.CopySkeletonDataTo(aSkeletons)
 
             Dim numTrackedSkeleton = 0
-            ' After the loop, numTrackedSkeleton is one past the index of the first PositionOnly
-            ' or Tracked skeleton, or the array length if none matched. For example, a match at
-            ' index 2 gives 3.
+            ' After the loop, numTrackedSkeleton is the index of the first PositionOnly or Tracked
+            ' skeleton, or the array length if none matched.
             For Each oneSkel In aSkeletons
                 If oneSkel.TrackingState = SkeletonTrackingState.PositionOnly Or oneSkel.TrackingState = SkeletonTrackingState.Tracked Then
-                    numTrackedSkeleton += 1
                     Exit For
                 End If
                 numTrackedSkeleton += 1
             Next
 
             Dim skeletonDetected = False
-            ' Only a count below the array length is taken as a detected skeleton.
             If numTrackedSkeleton < aSkeletons.Length Then
-                ' Subtract one because the counter sits one past the matching index.
-                Dim oneSkeleton = aSkeletons(numTrackedSkeleton - 1)
+                Dim oneSkeleton = aSkeletons(numTrackedSkeleton)
 
                 'Save position of body parts which correspond to kinect's array of joint type
                 Dim j = 0
