@@ -279,6 +279,10 @@ Public Class MainWindow
             ' Stride is width times 4 bytes, 2560 for 640 pixels.
             colorWriteableBitmap.WritePixels(New Int32Rect(0, 0, colorWriteableBitmap.PixelWidth, colorWriteableBitmap.PixelHeight), colorPixelData, colorWriteableBitmap.PixelWidth * Len(New Integer), 0)
         End If
+        ' Frames go back to the sensor only when disposed; else it stops handing out new ones.
+        If colorFrame IsNot Nothing Then colorFrame.Dispose()
+        If depthFrame IsNot Nothing Then depthFrame.Dispose()
+        If skelFrame IsNot Nothing Then skelFrame.Dispose()
 
     End Sub
 

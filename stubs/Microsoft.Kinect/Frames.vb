@@ -34,7 +34,8 @@ Public Class AllFramesReadyEventArgs
 End Class
 
 Public Class ColorImageFrame
-    Private ReadOnly pixels() As Byte
+    Implements IDisposable
+    Private pixels() As Byte
 
     Friend Sub New(pixels() As Byte)
         Me.pixels = pixels
@@ -43,10 +44,15 @@ Public Class ColorImageFrame
     Public Sub CopyPixelDataTo(pixelData() As Byte)
         pixels.CopyTo(pixelData, 0)
     End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        pixels = Nothing
+    End Sub
 End Class
 
 Public Class DepthImageFrame
-    Private ReadOnly pixels() As DepthImagePixel
+    Implements IDisposable
+    Private pixels() As DepthImagePixel
 
     Friend Sub New(pixels() As DepthImagePixel)
         Me.pixels = pixels
@@ -55,10 +61,15 @@ Public Class DepthImageFrame
     Public Sub CopyDepthImagePixelDataTo(pixelData() As DepthImagePixel)
         pixels.CopyTo(pixelData, 0)
     End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        pixels = Nothing
+    End Sub
 End Class
 
 Public Class SkeletonFrame
-    Private ReadOnly skeletons() As Skeleton
+    Implements IDisposable
+    Private skeletons() As Skeleton
 
     Friend Sub New(skeletons() As Skeleton)
         Me.skeletons = skeletons
@@ -72,5 +83,9 @@ Public Class SkeletonFrame
 
     Public Sub CopySkeletonDataTo(skeletonData() As Skeleton)
         skeletons.CopyTo(skeletonData, 0)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        skeletons = Nothing
     End Sub
 End Class
