@@ -114,10 +114,10 @@ Public Class MainWindow
             skelFrame.CopySkeletonDataTo(aSkeletons)
 
             Dim numTrackedSkeleton = 0
-            ' After the loop, numTrackedSkeleton is the index of the first PositionOnly or Tracked
-            ' skeleton, or the array length if none matched.
+            ' After the loop, numTrackedSkeleton is the index of the first Tracked skeleton, or the
+            ' array length if none matched. A PositionOnly skeleton has no joint positions.
             For Each oneSkel In aSkeletons
-                If oneSkel.TrackingState = SkeletonTrackingState.PositionOnly Or oneSkel.TrackingState = SkeletonTrackingState.Tracked Then
+                If oneSkel.TrackingState = SkeletonTrackingState.Tracked Then
                     Exit For
                 End If
                 numTrackedSkeleton += 1
