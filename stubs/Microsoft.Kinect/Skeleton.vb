@@ -54,7 +54,6 @@ End Enum
 
 Public Enum SkeletonTrackingState
     NotTracked
-    PositionOnly
     Tracked
 End Enum
 
