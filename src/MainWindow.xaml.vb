@@ -52,6 +52,7 @@ Public Class MainWindow
         Catch ex As Exception
             MessageBox.Show("Error loading sensor")
             Me.Close()
+            Exit Sub
         End Try
 
         'start the sensor
@@ -61,6 +62,7 @@ Public Class MainWindow
         Catch ex As Exception
             MessageBox.Show("Error starting sensor")
             Me.Close()
+            Exit Sub
         End Try
 
         'enable depth, color, and skeleton streams
@@ -81,6 +83,7 @@ Public Class MainWindow
             mySensor.Stop()
             MessageBox.Show("Error 1")
             Me.Close()
+            Exit Sub
         End Try
 
         'add event handler for getting all frames
