@@ -349,6 +349,7 @@ Public Class MainWindow
         Catch ex As Exception
             MessageBox.Show("Error saving images")
             Me.Close()
+            Exit Sub
         End Try
 
         Try
@@ -384,6 +385,7 @@ Public Class MainWindow
         Catch ex As Exception
             MessageBox.Show("Error saving depth data")
             Me.Close()
+            Exit Sub
         End Try
 
         MessageBox.Show("Saved")
