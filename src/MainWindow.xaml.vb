@@ -347,14 +347,18 @@ Public Class MainWindow
             myFileOut.Close()
 
         Catch ex As Exception
+            Try
+                If myFileOut IsNot Nothing Then myFileOut.Close()
+            Catch
+                ' Close releases the file even when its last write fails again here.
+            End Try
             MessageBox.Show("Error saving images")
             Me.Close()
             Exit Sub
         End Try
 
+        Dim outFile As StreamWriter = Nothing
         Try
-            Dim outFile As StreamWriter
-
             'Save raw depth data
             outFile = New StreamWriter("depth_" & curTime.ToString("MM-dd-yyyy_HHmm_ss") & ".txt")
             ' One value per line, one line per depth pixel in frame order: 307200 lines at
@@ -383,6 +387,11 @@ Public Class MainWindow
             outFile.Close()
 
         Catch ex As Exception
+            Try
+                If outFile IsNot Nothing Then outFile.Close()
+            Catch
+                ' Close releases the file even when its last write fails again here.
+            End Try
             MessageBox.Show("Error saving depth data")
             Me.Close()
             Exit Sub
