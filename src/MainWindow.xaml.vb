@@ -256,7 +256,7 @@ Public Class MainWindow
                 ' Walks color (4 bytes per Bgr32 pixel) and depth (one value per pixel) in step,
                 ' so color pixel n is paired with depth pixel n with no coordinate mapping between
                 ' the two streams; this relies on both being 640x480.
-                While colorCount < colorPixelData.Length - 1 And depthCount < depthData.Length - 1
+                While colorCount < colorPixelData.Length - 1 And depthCount < depthData.Length
                     ' Keeps pixels within 450 depth units of the joint at enum position 17. For
                     ' example, if that joint's depth is 2000, values from 1550 to 2450 survive. A
                     ' depth of 0 falls outside the band whenever the joint is deeper than 450.
