@@ -33,59 +33,64 @@ Public Class AllFramesReadyEventArgs
     End Function
 End Class
 
-Public Class ColorImageFrame
+''' <summary>
+''' A frame's data, released when the frame is disposed; the frame can't be read after that.
+''' </summary>
+Public MustInherit Class Frame(Of T)
     Implements IDisposable
-    Private pixels() As Byte
+    Protected data() As T
 
-    Friend Sub New(pixels() As Byte)
-        Me.pixels = pixels
+    Friend Sub New(data() As T)
+        Me.data = data
     End Sub
 
-    Public Sub CopyPixelDataTo(pixelData() As Byte)
-        pixels.CopyTo(pixelData, 0)
+    Protected Sub CopyDataTo(target() As T)
+        data.CopyTo(target, 0)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        pixels = Nothing
+        data = Nothing
+    End Sub
+End Class
+
+Public Class ColorImageFrame
+    Inherits Frame(Of Byte)
+
+    Friend Sub New(pixels() As Byte)
+        MyBase.New(pixels)
+    End Sub
+
+    Public Sub CopyPixelDataTo(pixelData() As Byte)
+        CopyDataTo(pixelData)
     End Sub
 End Class
 
 Public Class DepthImageFrame
-    Implements IDisposable
-    Private pixels() As DepthImagePixel
+    Inherits Frame(Of DepthImagePixel)
 
     Friend Sub New(pixels() As DepthImagePixel)
-        Me.pixels = pixels
+        MyBase.New(pixels)
     End Sub
 
     Public Sub CopyDepthImagePixelDataTo(pixelData() As DepthImagePixel)
-        pixels.CopyTo(pixelData, 0)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        pixels = Nothing
+        CopyDataTo(pixelData)
     End Sub
 End Class
 
 Public Class SkeletonFrame
-    Implements IDisposable
-    Private skeletons() As Skeleton
+    Inherits Frame(Of Skeleton)
 
     Friend Sub New(skeletons() As Skeleton)
-        Me.skeletons = skeletons
+        MyBase.New(skeletons)
     End Sub
 
     Public ReadOnly Property SkeletonArrayLength As Integer
         Get
-            Return skeletons.Length
+            Return data.Length
         End Get
     End Property
 
     Public Sub CopySkeletonDataTo(skeletonData() As Skeleton)
-        skeletons.CopyTo(skeletonData, 0)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        skeletons = Nothing
+        CopyDataTo(skeletonData)
     End Sub
 End Class
