@@ -257,10 +257,10 @@ Public Class MainWindow
                 ' so color pixel n is paired with depth pixel n with no coordinate mapping between
                 ' the two streams; this relies on both being 640x480.
                 While colorCount < colorPixelData.Length - 1 And depthCount < depthData.Length
-                    ' Keeps pixels within 450 depth units of the joint at enum position 17. For
-                    ' example, if that joint's depth is 2000, values from 1550 to 2450 survive. A
-                    ' depth of 0 falls outside the band whenever the joint is deeper than 450.
-                    If depthData(depthCount) > convertedBodyPoints(17).Depth + 450 Or depthData(depthCount) < convertedBodyPoints(17).Depth - 450 Then
+                    ' Keeps pixels within 450 depth units of the right knee. For example, if that
+                    ' joint's depth is 2000, values from 1550 to 2450 survive. A depth of 0 falls
+                    ' outside the band whenever the joint is deeper than 450.
+                    If depthData(depthCount) > convertedBodyPoints(JointType.KneeRight).Depth + 450 Or depthData(depthCount) < convertedBodyPoints(JointType.KneeRight).Depth - 450 Then
 
                         ' This also zeroes depthData, which Save writes out. The depth PNG was
                         ' rendered before this loop, so it stays unmasked.
