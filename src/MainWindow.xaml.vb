@@ -116,19 +116,19 @@ Public Class MainWindow
             Dim aSkeletons(skelFrame.SkeletonArrayLength - 1) As Skeleton
             skelFrame.CopySkeletonDataTo(aSkeletons)
 
-            Dim numTrackedSkeleton = 0
-            ' After the loop, numTrackedSkeleton is the index of the first Tracked skeleton, or the
-            ' array length if none matched. A PositionOnly skeleton has no joint positions.
+            Dim trackedSkeletonIndex = 0
+            ' After the loop, trackedSkeletonIndex is the index of the first Tracked skeleton, or
+            ' the array length if none matched. A PositionOnly skeleton has no joint positions.
             For Each oneSkel In aSkeletons
                 If oneSkel.TrackingState = SkeletonTrackingState.Tracked Then
                     Exit For
                 End If
-                numTrackedSkeleton += 1
+                trackedSkeletonIndex += 1
             Next
 
             Dim skeletonDetected = False
-            If numTrackedSkeleton < aSkeletons.Length Then
-                Dim oneSkeleton = aSkeletons(numTrackedSkeleton)
+            If trackedSkeletonIndex < aSkeletons.Length Then
+                Dim oneSkeleton = aSkeletons(trackedSkeletonIndex)
 
                 'Save position of body parts which correspond to kinect's array of joint type
                 Dim j = 0
